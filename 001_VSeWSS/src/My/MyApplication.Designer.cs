@@ -1,0 +1,18 @@
+namespace VSeWSS.My
+{
+    using Microsoft.VisualBasic;
+    using Microsoft.VisualBasic.ApplicationServices;
+    using Microsoft.VisualBasic.CompilerServices;
+    using System.CodeDom.Compiler;
+    using System.ComponentModel;
+    using System.Diagnostics;
+
+    [EditorBrowsable(EditorBrowsableState.Never), GeneratedCode("MyTemplate", "8.0.0.0")]
+    internal class MyApplication : ApplicationBase
+    {
+        [DebuggerNonUserCode]
+        public MyApplication()
+        {
+        }
+    }
+}
