@@ -117,7 +117,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
             return returnval;
         }
-        protected override void ApplyChanges()
+        public override void ApplyChanges()
         {
             WSSMapsWebPart _WebPart = (WSSMapsWebPart)ParentToolPane.SelectedWebPart;
             _WebPart.the_site = this._ddlonet.SelectedWebId;
@@ -152,7 +152,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
         }
 
-        protected override void SyncChanges()
+        public override void SyncChanges()
         {
             WSSMapsWebPart _WebPart = (WSSMapsWebPart)ParentToolPane.SelectedWebPart;
             Debug.WriteLine("Start SyncChanges");
