@@ -277,7 +277,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             sb.Append("Enter an address: <br/>");
             sb.Append("<input type=\"text\" size=\"20\" maxlength=\"40\" id=\"saddr\" name=\"saddr\" value=\"\" />");
             sb.Append("<input value=\"Get Directions\" type=\"Button\" onclick=\"javascript:getDirections();\" />");
-            sb.Append("<input type=\"hidden\" name=\"daddr\" value=\"' + name+ \"@\" + point.lat() + ',' + point.lng() + '\" />';" + Environment.NewLine);
+            sb.Append("<input type=\"hidden\" id=\"daddr\" name=\"daddr\" value=\"' + name+ \"@\" + point.lat() + ',' + point.lng() + '\" />';" + Environment.NewLine);
 
             sb.Append("from_htmls[i] = html + '<br/> Directions: ");
             sb.Append("<A href=\"javascript:tohere(' + i + ')\">To Here</a> - <strong>From Here</strong><br/>");
@@ -291,7 +291,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             sb.Append("Enter an address: <br/>");
             sb.Append("<input type=\"text\" size=\"20\" maxlength=\"40\" id=\"daddr\" name=\"daddr\" value=\"\" />");
             sb.Append("<input value=\"Get Directions\" type=\"Button\" onclick=\"javascript:getDirections();\"/>");
-            sb.Append("<input type=\"hidden\" name=\"saddr\" value=\"' + name + \"@\" + point.lat() + ',' + point.lng() + '\" />';" + Environment.NewLine);
+            sb.Append("<input type=\"hidden\" id=\"saddr\" name=\"saddr\" value=\"' + name + \"@\" + point.lat() + ',' + point.lng() + '\" />';" + Environment.NewLine);
 
             sb.Append("html = html + '<br />Directions: <a href=\"javascript:tohere(' + i + ')\">To Here</a> - <a href=\"javascript:fromhere(' + i + ')\">From Here</a>';" + Environment.NewLine + Environment.NewLine);
 
@@ -547,7 +547,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             WebPartToolPart wptp = new WebPartToolPart();
             other = new CustomPropertyToolPart();
             toolparts[0] = wptp;
-            toolparts[1] = new WSSMapsToolPart();
+            toolparts[1] = new VSeWSS.WSSMapsToolPart();
 
             return toolparts;
 
