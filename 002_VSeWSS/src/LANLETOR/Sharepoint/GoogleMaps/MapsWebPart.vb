@@ -269,7 +269,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
 
             strResult.Append("<input type=""text"" size=""20"" maxlength=""40"" id=""saddr"" name=""saddr"" value="""" />")
             strResult.Append("<input value=""Get Directions"" type=""Button"" onclick=""javascript:getDirections();"" />")
-            strResult.Append("<input type=""hidden"" name=""daddr"" value=""' + name+ ""@"" + point.lat() + ',' + point.lng() + '"" />';" & Environment.NewLine)
+            strResult.Append("<input type=""hidden"" id=""daddr"" name=""daddr"" value=""' + name+ ""@"" + point.lat() + ',' + point.lng() + '"" />';" & Environment.NewLine)
 
             strResult.Append("from_htmls[i] = html + '<br/> Directions: ")
             strResult.Append("<A href=""javascript:tohere(' + i + ')"">To Here</a> - <strong>From Here</strong><br/>")
@@ -282,7 +282,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             strResult.Append("Enter an address: <br/>")
             strResult.Append("<input type=""text"" size=""20"" maxlength=""40"" id=""daddr"" name=""daddr"" value="""" />")
             strResult.Append("<input value=""Get Directions"" type=""Button"" onclick=""javascript:getDirections();""/>")
-            strResult.Append("<input type=""hidden"" name=""saddr"" value=""' + name + ""@"" + point.lat() + ',' + point.lng() + '"" />';" & Environment.NewLine)
+            strResult.Append("<input type=""hidden"" id=""saddr"" name=""saddr"" value=""' + name + ""@"" + point.lat() + ',' + point.lng() + '"" />';" & Environment.NewLine)
             strResult.Append("html = html + '<br />Directions: <a href=""javascript:tohere(' + i + ')"">To Here</a> - <a href=""javascript:fromhere(' + i + ')"">From Here</a>';" & Environment.NewLine & Environment.NewLine)
 
 
@@ -404,7 +404,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
 
             strResult.Append("}" & Environment.NewLine & "//]]>" & Environment.NewLine)
             strResult.Append("</script>" & Environment.NewLine)
-            Page.ClientScript.RegisterClientScriptBlock(GetType(Page), "MapScript", strResult.ToString)
+            Page.ClientScript.RegisterStartupScript(GetType(Page), "MapScript", strResult.ToString)
 
 
         End Sub
