@@ -84,7 +84,6 @@ namespace VSeWSS.Tests
                 " --host-resolver-rules=\"MAP maps.google.com 127.0.0.1:" + port + "\" --virtual-time-budget=5000 --dump-dom http://127.0.0.1:" + port + page) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
             using (Process chromium = Process.Start(start))
             {
-                chromium.ErrorDataReceived += (s, e) => { };
                 chromium.BeginErrorReadLine();
                 string dom = chromium.StandardOutput.ReadToEnd();
                 chromium.WaitForExit(60000);

@@ -95,10 +95,7 @@ namespace Microsoft.SharePoint.WebPartPages
     {
         public WebPartStorageAttribute(Storage storage)
         {
-            Storage = storage;
         }
-
-        public Storage Storage { get; private set; }
     }
 
     [AttributeUsage(AttributeTargets.Property)]
@@ -106,9 +103,6 @@ namespace Microsoft.SharePoint.WebPartPages
     {
         public FriendlyNameAttribute(string name)
         {
-            Name = name;
         }
-
-        public string Name { get; private set; }
     }
 }
