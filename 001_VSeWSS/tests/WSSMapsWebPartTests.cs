@@ -102,6 +102,25 @@ namespace VSeWSS.Tests
         }
 
         [Fact]
+        public void OkStoresASinglePointWhoseTitleHoldsMarkup()
+        {
+            string html = Site.Show(new Dictionary<string, string>(), "?edit=1").Html;
+            NameValueCollection form = Site.Form(html);
+            form[Site.NameAfter(html, "Location's Title")] = "Smith <b>and</b> Sons";
+            form[Site.NameAfter(html, "Location's 'Latitude'")] = "52.2";
+            form[Site.NameAfter(html, "Location's 'Longitude'")] = "0.12";
+            form["ToolPane$OK"] = "OK";
+
+            Reply reply = Site.Host.Post(Site.Page + "?edit=1", form);
+            Assert.Equal(302, reply.Status);
+            Assert.Equal(Site.Page, reply.Location);
+            html = Site.Host.Get(Site.Page).Html;
+
+            Assert.Contains("map.setCenter(new GLatLng(52.2,0.12),", html);
+            Assert.Equal(new[] { "Smith \\u0026lt;b\\u0026gt;and\\u0026lt;/b\\u0026gt; Sons" }, Marker.Matches(html).Cast<Match>().Select(m => m.Groups[1].Value));
+        }
+
+        [Fact]
         public void InChromiumTheSideBarIsFilledAndTheCentreIsOpen()
         {
             Site.Host.Store(Site.Page, Site.Places());

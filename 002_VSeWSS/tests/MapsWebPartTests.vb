@@ -116,6 +116,24 @@ Public Class MapsWebPartTests
     End Sub
 
     <Fact>
+    Public Sub OkStoresASinglePointWhoseTitleHoldsMarkup()
+        Dim html = Site.Show(New Dictionary(Of String, String), "?edit=1").Html
+        Dim form = Site.Form(html)
+        form(Site.After(html, "Location's Title")) = "Smith <b>and</b> Sons"
+        form(Site.After(html, "Location's 'Latitude'")) = "52.2"
+        form(Site.After(html, "Location's 'Longitude'")) = "0.12"
+        form("ToolPane$OK") = "OK"
+
+        Dim reply = Site.Host.Post(Site.Page & "?edit=1", form)
+        Assert.Equal(302, reply.Status)
+        Assert.Equal(Site.Page, reply.Location)
+        html = Site.Host.Get(Site.Page).Html
+
+        Assert.Contains("map.setCenter(new GLatLng(52.2,0.12),", html)
+        Assert.Equal({"Smith \u0026lt;b\u0026gt;and\u0026lt;/b\u0026gt; Sons"}, Markers(html))
+    End Sub
+
+    <Fact>
     Public Sub InChromiumTheMapIsDrawnTheSideBarFilledAndTheCentreOpen()
         Site.Host.Store(Site.Page, Site.Places())
 
