@@ -453,26 +453,26 @@ namespace VSeWSS
                 this.valueList(this.ddlValues);
             }
             // Saved field choices are matched against the field titles loaded by fieldList. An
-            // empty saved value leaves the first item selected.
+            // empty saved value, or one that is no longer among them, leaves the first item selected.
             if (!string.IsNullOrEmpty(selectedWebPart.fieldTitle))
             {
-                this.ddlTitle.Items.FindByValue(selectedWebPart.fieldTitle).Selected = true;
+                this.ddlTitle.SelectedIndex = this.ddlTitle.Items.IndexOf(this.ddlTitle.Items.FindByValue(selectedWebPart.fieldTitle));
             }
             if (!string.IsNullOrEmpty(selectedWebPart.fieldLat))
             {
-                this.ddlLat.Items.FindByValue(selectedWebPart.fieldLat).Selected = true;
+                this.ddlLat.SelectedIndex = this.ddlLat.Items.IndexOf(this.ddlLat.Items.FindByValue(selectedWebPart.fieldLat));
             }
             if (!string.IsNullOrEmpty(selectedWebPart.fieldLong))
             {
-                this.ddlLong.Items.FindByValue(selectedWebPart.fieldLong).Selected = true;
+                this.ddlLong.SelectedIndex = this.ddlLong.Items.IndexOf(this.ddlLong.Items.FindByValue(selectedWebPart.fieldLong));
             }
             if (!string.IsNullOrEmpty(selectedWebPart.fieldImage))
             {
-                this.ddlPicture.Items.FindByValue(selectedWebPart.fieldImage).Selected = true;
+                this.ddlPicture.SelectedIndex = this.ddlPicture.Items.IndexOf(this.ddlPicture.Items.FindByValue(selectedWebPart.fieldImage));
             }
             if (!string.IsNullOrEmpty(selectedWebPart.fieldDescription))
             {
-                this.ddlDescription.Items.FindByValue(selectedWebPart.fieldDescription).Selected = true;
+                this.ddlDescription.SelectedIndex = this.ddlDescription.Items.IndexOf(this.ddlDescription.Items.FindByValue(selectedWebPart.fieldDescription));
             }
             this.Controls.Add(this.ddlTitle);
             this.Controls.Add(this.ddlLong);
@@ -483,10 +483,11 @@ namespace VSeWSS
             this.txtImage.Width = Unit.Pixel(80);
             this.txtImage.Text = selectedWebPart.defaultImageURL;
             this.Controls.Add(this.txtImage);
-            // MapCentre holds a list item ID in text form, matching the values built by valueList.
+            // MapCentre holds a list item ID in text form, matching the values built by valueList;
+            // an item deleted since leaves the first item selected.
             if (!string.IsNullOrEmpty(selectedWebPart.MapCentre))
             {
-                this.ddlValues.Items.FindByValue(selectedWebPart.MapCentre).Selected = true;
+                this.ddlValues.SelectedIndex = this.ddlValues.Items.IndexOf(this.ddlValues.Items.FindByValue(selectedWebPart.MapCentre));
             }
             this.Controls.Add(this.ddlValues);
             this.txtKey.Text = selectedWebPart.APIKey;
@@ -627,26 +628,35 @@ namespace VSeWSS
 
         /// <summary>
         /// Adds one item per field of the named list, using the field's title as both text and
-        /// value. The saved choice is therefore a display title, not an internal name. Items are
-        /// appended to whatever the dropdown already holds. The same dropdown is returned so calls
-        /// can be chained.
+        /// value. The saved choice is therefore a display title, not an internal name. Items of an
+        /// earlier list are cleared first, and a site or list that does not exist leaves the dropdown
+        /// empty. The same dropdown is returned so calls can be chained.
         /// </summary>
         public DropDownList fieldList(DropDownList outgoingList)
         {
+            outgoingList.Items.Clear();
             // The site path is opened relative to the current request's site collection. The list
             // is then looked up by its title in the list name box.
-            Microsoft.SharePoint.SPList list = Microsoft.SharePoint.WebControls.SPControl.GetContextSite(this.Context).OpenWeb(this.txtListLocation.Text).Lists[this.txtList.Text];
-
-            
-
-            foreach (Microsoft.SharePoint.SPField field in list.Fields)
+            try
             {
+                using (Microsoft.SharePoint.SPWeb web = Microsoft.SharePoint.WebControls.SPControl.GetContextSite(this.Context).OpenWeb(this.txtListLocation.Text))
+                {
+                    Microsoft.SharePoint.SPList list = web.Lists[this.txtList.Text];
 
-                ListItem _with1 = new ListItem();
-                _with1.Text = field.Title;
-                _with1.Value = field.Title;
-                outgoingList.Items.Add(_with1);
+                    foreach (Microsoft.SharePoint.SPField field in list.Fields)
+                    {
 
+                        ListItem _with1 = new ListItem();
+                        _with1.Text = field.Title;
+                        _with1.Value = field.Title;
+                        outgoingList.Items.Add(_with1);
+
+                    }
+                }
+            }
+            catch (Exception ex) when (ex is ArgumentException || ex is System.IO.FileNotFoundException)
+            {
+                // The names are mistyped, cleared or no longer exist: the dropdown stays empty.
             }
 
             return outgoingList;
@@ -655,22 +665,34 @@ namespace VSeWSS
         /// <summary>
         /// Adds one item per list item, with the item's title as text and its ID as value. For
         /// example, item 12 titled "Head Office" becomes text "Head Office" with value "12". The ID
-        /// is kept as the value, so two items with the same title can still be told apart.
+        /// is kept as the value, so two items with the same title can still be told apart. Items of
+        /// an earlier list are cleared first.
         /// </summary>
         public DropDownList valueList(DropDownList outgoingList)
         {
+            outgoingList.Items.Clear();
             // Uses the same site and list lookup as fieldList, so both must point at the same
             // list.
-            Microsoft.SharePoint.SPList list = Microsoft.SharePoint.WebControls.SPControl.GetContextSite(this.Context).OpenWeb(this.txtListLocation.Text).Lists[this.txtList.Text];
-            foreach (Microsoft.SharePoint.SPListItem item in list.Items)
+            try
             {
+                using (Microsoft.SharePoint.SPWeb web = Microsoft.SharePoint.WebControls.SPControl.GetContextSite(this.Context).OpenWeb(this.txtListLocation.Text))
+                {
+                    Microsoft.SharePoint.SPList list = web.Lists[this.txtList.Text];
+                    foreach (Microsoft.SharePoint.SPListItem item in list.Items)
+                    {
 
-                ListItem _with2 = new ListItem();
-                _with2.Text = item.Title;
-                _with2.Value = Conversions.ToString(item.ID);
-                outgoingList.Items.Add(_with2);
+                        ListItem _with2 = new ListItem();
+                        _with2.Text = item.Title;
+                        _with2.Value = Conversions.ToString(item.ID);
+                        outgoingList.Items.Add(_with2);
 
 
+                    }
+                }
+            }
+            catch (Exception ex) when (ex is ArgumentException || ex is System.IO.FileNotFoundException)
+            {
+                // As in fieldList, the dropdown stays empty.
             }
 
             return outgoingList;

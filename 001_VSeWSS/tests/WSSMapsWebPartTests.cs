@@ -55,6 +55,7 @@ namespace VSeWSS.Tests
             string html = Site.Show(Site.Places(), "?edit=1").Html;
 
             Assert.Contains("<h3 class=\"ms-TPHeader\">Map Options</h3>", html);
+            Assert.Equal(3, Regex.Matches(html, "ms-TPHeader").Count);
             Assert.Equal("offices", Site.Form(html)[Site.NameAfter(html, "Relative path to Site")]);
             Assert.Equal("Title*,Latitude,Longitude,Picture,Description", Site.Options(html, "Name of the Building"));
             Assert.Equal("Title,Latitude*,Longitude,Picture,Description", Site.Options(html, "'Latitude'?"));
@@ -77,6 +78,36 @@ namespace VSeWSS.Tests
 
             Assert.Equal("Title,Latitude,Longitude,Picture,Description", Site.Options(html, "'Longitude'?"));
             Assert.Equal("1,2,3,4", Site.Options(html, "centre the map on"));
+        }
+
+        [Fact]
+        public void RetypingOrClearingTheListNameRefillsOrEmptiesTheDropdowns()
+        {
+            string html = Site.Show(Site.Places(), "?edit=1").Html;
+            NameValueCollection form = Site.Form(html);
+            form["__EVENTTARGET"] = Site.NameAfter(html, "List Name");
+
+            form[Site.NameAfter(html, "List Name")] = "places";
+            string retyped = Site.Host.Post(Site.Page + "?edit=1", form).Html;
+            Assert.Equal("Title,Latitude,Longitude,Picture,Description", Site.Options(retyped, "'Longitude'?"));
+            Assert.Equal("1,2,3,4", Site.Options(retyped, "centre the map on"));
+
+            form[Site.NameAfter(html, "List Name")] = "";
+            Reply cleared = Site.Host.Post(Site.Page + "?edit=1", form);
+            Assert.Equal(200, cleared.Status);
+            Assert.Equal("", Site.Options(cleared.Html, "Name of the Building"));
+        }
+
+        [Fact]
+        public void EditViewOpensWhenAStoredChoiceIsNoLongerThere()
+        {
+            Dictionary<string, string> settings = Site.Places();
+            settings["MapCentre"] = "99";
+            Assert.Equal("1,2,3,4", Site.Options(Site.Show(settings, "?edit=1").Html, "centre the map on"));
+
+            Reply reply = Site.Show(new Dictionary<string, string> { { "fieldTitle", "Title" } }, "?edit=1");
+            Assert.Equal(200, reply.Status);
+            Assert.Equal("", Site.Options(reply.Html, "Name of the Building"));
         }
 
         [Fact]
@@ -129,6 +160,34 @@ namespace VSeWSS.Tests
 
             Assert.Contains("<div id=\"side_bar\"><a href=\"javascript:myclick(0)\">Depot</a><br><a href=\"javascript:myclick(1)\">Harbour Office</a><br><a href=\"javascript:myclick(2)\">Library</a><br><a href=\"javascript:myclick(3)\">Town Hall</a><br></div>", dom);
             Assert.Matches("<div class=\"gmap-info open\"><table width=\"200px\"><tbody><tr><td><img src=\"/Style Library/default.png\" alt=\"Image representing Library\"", dom);
+        }
+
+        [Fact]
+        public void MapTypeZoomAndKeyReachThePageOnlyInTheirOwnForm()
+        {
+            string html = Site.Show(new Dictionary<string, string>
+            {
+                { "APIKey", "\"KEY9\"" }, { "Zoom", "14 - Town Level" }, { "MapType", "Hybrid Map" }, { "singleLat", "55.9533" }, { "singleLong", "-3.1883" },
+            }).Html;
+
+            Assert.Contains("key=%22KEY9%22\"></script>", html);
+            Assert.Contains("map.setMapType();", html);
+            Assert.Contains("map.setCenter(new GLatLng(55.9533,-3.1883),);", html);
+            Assert.Contains("setTimeout('map.setCenter(new GLatLng(55.9533,-3.1883),)','750');", html);
+        }
+
+        [Fact]
+        public void ListPageDrawsItemsWithoutTheCentreItemOrADescription()
+        {
+            Dictionary<string, string> settings = Site.Places();
+            settings["MapCentre"] = "99";
+            settings["fieldDescription"] = "Picture";
+
+            string html = Site.Show(settings).Html;
+
+            Assert.Equal(new[] { "Depot", "Harbour Office", "Library", "Town Hall" }, Marker.Matches(html).Cast<Match>().Select(m => m.Groups[1].Value));
+            Assert.Contains("Library\\u003c/td\\u003e\\u003c/tr\\u003e\\u003ctr\\u003e\\u003ctd colspan=\\'2\\'\\u003e\\u003c/td\\u003e", html);
+            Assert.DoesNotContain("setTimeout('myclick(", html);
         }
 
         [Fact]

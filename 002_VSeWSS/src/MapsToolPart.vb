@@ -513,20 +513,20 @@ Public Class MapsToolPart
 
         If Not String.IsNullOrEmpty(ToolPane.fieldTitle) Then
             ' FindByValue returns Nothing when the stored field name is not among the items, and
-            ' setting Selected on Nothing throws. The stored name must still exist in the list,
-            ' and the dropdown must already be filled by the block above.
-            ddlTitle.Items.FindByValue(ToolPane.fieldTitle).Selected = True
+            ' IndexOf then gives -1, which leaves nothing selected. The dropdown must already be
+            ' filled by the block above.
+            ddlTitle.SelectedIndex = ddlTitle.Items.IndexOf(ddlTitle.Items.FindByValue(ToolPane.fieldTitle))
         End If
 
         If Not String.IsNullOrEmpty(ToolPane.fieldLat) Then
-            ddlLat.Items.FindByValue(ToolPane.fieldLat).Selected = True
+            ddlLat.SelectedIndex = ddlLat.Items.IndexOf(ddlLat.Items.FindByValue(ToolPane.fieldLat))
         End If
         If Not String.IsNullOrEmpty(ToolPane.fieldLong) Then
-            ddlLong.Items.FindByValue(ToolPane.fieldLong).Selected = True
+            ddlLong.SelectedIndex = ddlLong.Items.IndexOf(ddlLong.Items.FindByValue(ToolPane.fieldLong))
         End If
 
         If Not String.IsNullOrEmpty(ToolPane.fieldImage) Then
-            ddlPicture.Items.FindByValue(ToolPane.fieldImage).Selected = True
+            ddlPicture.SelectedIndex = ddlPicture.Items.IndexOf(ddlPicture.Items.FindByValue(ToolPane.fieldImage))
         End If
 
         Me.Controls.Add(ddlTitle)
@@ -546,9 +546,8 @@ Public Class MapsToolPart
         Me.Controls.Add(cmsImage)
 
         If Not String.IsNullOrEmpty(ToolPane.MapCentre) Then
-            ' The stored MapCentre must be an item ID still present in ddlValues, or FindByValue
-            ' returns Nothing and setting Selected throws.
-            ddlValues.Items.FindByValue(ToolPane.MapCentre).Selected = True
+            ' A stored MapCentre that is no longer an item ID in ddlValues leaves nothing selected.
+            ddlValues.SelectedIndex = ddlValues.Items.IndexOf(ddlValues.Items.FindByValue(ToolPane.MapCentre))
         End If
         Me.Controls.Add(ddlValues)
 
@@ -683,52 +682,66 @@ Public Class MapsToolPart
 
 
     ''' <summary>
-    ''' This appends one item per field of the chosen list to the given dropdown and returns that
-    ''' same dropdown. It does not clear existing items.
+    ''' This clears the given dropdown, fills it with one item per field of the chosen list and
+    ''' returns that same dropdown. A site or list that does not exist leaves it empty.
     ''' </summary>
     Function fieldList(ByVal outgoingList As DropDownList) As System.Web.UI.WebControls.DropDownList
 
+        outgoingList.Items.Clear()
         Dim listQuery As SPList
         ' OpenWeb takes the site text relative to the current site collection. Lists(name) looks
-        ' the list up by its title, so an unknown site or list name fails here, not later.
-        listQuery = SPControl.GetContextSite(Context).OpenWeb(txtListLocation.Text).Lists(txtList.Text)
+        ' the list up by its title, so an unknown site or list name fails here and is caught below.
+        Try
+            Using web As SPWeb = SPControl.GetContextSite(Context).OpenWeb(txtListLocation.Text)
+                listQuery = web.Lists(txtList.Text)
 
-        Dim flvs As SPField
-        For Each flvs In listQuery.Fields
+                Dim flvs As SPField
+                For Each flvs In listQuery.Fields
 
-            Dim siteListItem As ListItem
-            siteListItem = New ListItem()
-            siteListItem.Text = flvs.Title
-            ' The value is the field's display title, not its internal name, so fieldTitle,
-            ' fieldLong, fieldLat and fieldImage on the web part hold display titles.
-            siteListItem.Value = flvs.Title
-            outgoingList.Items.Add(siteListItem)
-        Next
+                    Dim siteListItem As ListItem
+                    siteListItem = New ListItem()
+                    siteListItem.Text = flvs.Title
+                    ' The value is the field's display title, not its internal name, so fieldTitle,
+                    ' fieldLong, fieldLat and fieldImage on the web part hold display titles.
+                    siteListItem.Value = flvs.Title
+                    outgoingList.Items.Add(siteListItem)
+                Next
+            End Using
+        Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is System.IO.FileNotFoundException
+            ' The names are mistyped, cleared or no longer exist: the dropdown stays empty.
+        End Try
 
         Return outgoingList
 
     End Function
 
     ''' <summary>
-    ''' This appends one item per list item to the given dropdown and returns that same dropdown. It
-    ''' does not clear existing items.
+    ''' This clears the given dropdown, fills it with one item per list item and returns that same
+    ''' dropdown. A site or list that does not exist leaves it empty.
     ''' </summary>
     Function valueList(ByVal outgoingList As DropDownList) As System.Web.UI.WebControls.DropDownList
 
-        Dim listQuery As SPList = SPControl.GetContextSite(Context).OpenWeb(txtListLocation.Text).Lists(txtList.Text)
+        outgoingList.Items.Clear()
+        Try
+            Using web As SPWeb = SPControl.GetContextSite(Context).OpenWeb(txtListLocation.Text)
+                Dim listQuery As SPList = web.Lists(txtList.Text)
 
-        Dim LVs As SPListItem
-        ' This enumerates every item in the list, so the centre dropdown grows with the list.
-        For Each LVs In listQuery.Items
+                Dim LVs As SPListItem
+                ' This enumerates every item in the list, so the centre dropdown grows with the list.
+                For Each LVs In listQuery.Items
 
-            Dim siteListItem As ListItem = New ListItem()
-            siteListItem.Text = LVs.Title
-            ' The centre is stored as the item ID in text form, for example "12", while the
-            ' dropdown shows the item's title.
-            siteListItem.Value = CStr(LVs.ID)
-            outgoingList.Items.Add(siteListItem)
+                    Dim siteListItem As ListItem = New ListItem()
+                    siteListItem.Text = LVs.Title
+                    ' The centre is stored as the item ID in text form, for example "12", while the
+                    ' dropdown shows the item's title.
+                    siteListItem.Value = CStr(LVs.ID)
+                    outgoingList.Items.Add(siteListItem)
 
-        Next
+                Next
+            End Using
+        Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is System.IO.FileNotFoundException
+            ' As in fieldList, the dropdown stays empty.
+        End Try
 
         Return outgoingList
 

@@ -49,6 +49,7 @@ Public Class MapsWebPartTests
         Dim html = Site.Show(Site.Places(), "?edit=1").Html
 
         Assert.Contains("<h3 class=""ms-TPHeader"">Map Options</h3>", html)
+        Assert.Equal(3, Regex.Matches(html, "ms-TPHeader").Count)
         Assert.Equal("offices", Site.Form(html)(Site.After(html, ">Site<")))
         Assert.Equal("Title*,Latitude,Longitude,Picture,Description", Site.Options(html, "Name of the Building"))
         Assert.Equal("Title,Latitude,Longitude*,Picture,Description", Site.Options(html, "'Longitude'?"))
@@ -92,6 +93,34 @@ Public Class MapsWebPartTests
 
         Assert.Equal("Title,Latitude,Longitude,Picture,Description", Site.Options(html, "'Latitude'?"))
         Assert.Equal("1,2,3,4", Site.Options(html, "centre the map on"))
+    End Sub
+
+    <Fact>
+    Public Sub RetypingOrClearingTheListNameRefillsOrEmptiesTheDropdowns()
+        Dim html = Site.Show(Site.Places(), "?edit=1").Html
+        Dim form = Site.Form(html)
+        form("__EVENTTARGET") = Site.After(html, "List Name")
+
+        form(Site.After(html, "List Name")) = "places"
+        Dim retyped = Site.Host.Post(Site.Page & "?edit=1", form).Html
+        Assert.Equal("Title,Latitude,Longitude,Picture,Description", Site.Options(retyped, "'Latitude'?"))
+        Assert.Equal("1,2,3,4", Site.Options(retyped, "centre the map on"))
+
+        form(Site.After(html, "List Name")) = ""
+        Dim cleared = Site.Host.Post(Site.Page & "?edit=1", form)
+        Assert.Equal(200, cleared.Status)
+        Assert.Equal("", Site.Options(cleared.Html, "Name of the Building"))
+    End Sub
+
+    <Fact>
+    Public Sub EditViewOpensWhenAStoredChoiceIsNoLongerThere()
+        Dim settings = Site.Places()
+        settings("MapCentre") = "99"
+        Assert.Equal("1,2,3,4", Site.Options(Site.Show(settings, "?edit=1").Html, "centre the map on"))
+
+        Dim reply = Site.Show(New Dictionary(Of String, String) From {{"fieldTitle", "Title"}}, "?edit=1")
+        Assert.Equal(200, reply.Status)
+        Assert.Equal("", Site.Options(reply.Html, "Name of the Building"))
     End Sub
 
     <Fact>
@@ -145,6 +174,17 @@ Public Class MapsWebPartTests
     End Sub
 
     <Fact>
+    Public Sub MapTypeZoomAndKeyReachThePageOnlyInTheirOwnForm()
+        Dim html = Site.Show(New Dictionary(Of String, String) From {
+            {"APIKey", """KEY9"""}, {"Zoom", "14 - Town Level"}, {"MapType", "Hybrid Map"}, {"singleLat", "55.9533"}, {"singleLong", "-3.1883"}}).Html
+
+        Assert.Contains("key=%22KEY9%22""></script>", html)
+        Assert.Contains("map.setMapType();", html)
+        Assert.Contains("map.setCenter(new GLatLng(55.9533,-3.1883),);", html)
+        Assert.Contains("setTimeout('map.setCenter(new GLatLng(55.9533,-3.1883),)','750');", html)
+    End Sub
+
+    <Fact>
     Public Sub LatitudeThatIsNotANumberIsWrittenAsNaN()
         Dim html = Site.Show(New Dictionary(Of String, String) From {{"singleLat", "north"}, {"singleLong", "-3.1883"}, {"Zoom", "11"}}).Html
 
@@ -163,13 +203,15 @@ Public Class MapsWebPartTests
     End Sub
 
     <Fact>
-    Public Sub CentreItemThatNoLongerExistsFailsThePage()
+    Public Sub ListPageDrawsItemsWithoutTheCentreItemOrATitle()
         Dim settings = Site.Places()
         settings("MapCentre") = "99"
+        settings("fieldTitle") = "Picture"
 
-        Dim reply = Site.Show(settings)
+        Dim html = Site.Show(settings).Html
 
-        Assert.Equal(500, reply.Status)
-        Assert.Contains("ArgumentOutOfRangeException", reply.Html)
+        Assert.Equal({"", "/Style Library/images/depot.jpg", "/Style Library/images/harbour.jpg", "/Style Library/images/townhall.jpg"}, Markers(html))
+        Assert.Contains("value=\""@51.5194,-0.1270\""", html)
+        Assert.DoesNotContain("setTimeout('myclick(", html)
     End Sub
 End Class

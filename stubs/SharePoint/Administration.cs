@@ -37,5 +37,18 @@ namespace Microsoft.SharePoint.Administration
                 return new SPSite("/");
             }
         }
+
+        /// <summary>The site collection at a server-relative URL.</summary>
+        public SPSite this[string url]
+        {
+            get
+            {
+                if (url != "/")
+                {
+                    throw new System.IO.FileNotFoundException("There is no site collection at \"" + url + "\".");
+                }
+                return new SPSite(url);
+            }
+        }
     }
 }

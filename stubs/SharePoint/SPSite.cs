@@ -11,7 +11,7 @@ using Microsoft.SharePoint.Administration;
 
 namespace Microsoft.SharePoint
 {
-    public class SPSite
+    public class SPSite : IDisposable
     {
         /// <summary>The content file that every site opens; the host sets it from its setting.</summary>
         public static string ContentFile = Path.Combine(Path.GetDirectoryName(typeof(SPSite).Assembly.Location), "site.xml");
@@ -27,6 +27,9 @@ namespace Microsoft.SharePoint
 
         public SPWebApplication WebApplication { get { return new SPWebApplication(); } }
 
+        /// <summary>The site collection's URL on its server; the content file holds the one at the root.</summary>
+        public string ServerRelativeUrl { get { return "/"; } }
+
         /// <summary>Opens the web at a path relative to the site collection; "" and "/" are the root.</summary>
         public SPWeb OpenWeb(string relativeUrl)
         {
@@ -38,9 +41,14 @@ namespace Microsoft.SharePoint
             }
             return new SPWeb(web);
         }
+
+        /// <summary>The content file is read whole when the site opens, so there is nothing to release.</summary>
+        public void Dispose()
+        {
+        }
     }
 
-    public class SPWeb
+    public class SPWeb : IDisposable
     {
         public SPWeb(XElement web)
         {
@@ -51,6 +59,10 @@ namespace Microsoft.SharePoint
         public string Title { get; private set; }
 
         public SPListCollection Lists { get; private set; }
+
+        public void Dispose()
+        {
+        }
     }
 
     public class SPListCollection
@@ -153,21 +165,20 @@ namespace Microsoft.SharePoint
 
         public string Title { get { return (string)this["Title"]; } }
 
-        /// <summary>The value of a field by its title (an "ows_" prefix is read past); null where the item has none.</summary>
+        /// <summary>The value of a field by its title; null where the item has none.</summary>
         public object this[string field]
         {
             get
             {
-                string name = field != null && field.StartsWith("ows_") ? field.Substring(4) : field;
-                if (name == "ID")
+                if (field == "ID")
                 {
                     return ID;
                 }
-                if (!list.Fields.Any(f => f.Title == name))
+                if (!list.Fields.Any(f => f.Title == field))
                 {
                     throw new ArgumentException("Field '" + field + "' does not exist in list '" + list.Title + "'.");
                 }
-                return (string)item.Attribute(name);
+                return (string)item.Attribute(field);
             }
         }
     }

@@ -74,8 +74,8 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
                 display1 = "none";
                 display2 = "inline";
             }
-            this._divManual.Style.Add("display", display1);
-            this._divList.Style.Add("display", display2);
+            this._divList.Style.Add("display", display1);
+            this._divManual.Style.Add("display", display2);
         }
 
         public string getSiteName(string SiteID)
@@ -87,8 +87,15 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             site = new Microsoft.SharePoint.SPSite(reqURL);
             service = site.WebApplication.WebService;
             webapp = service.WebApplications[site.WebApplication.Name];
-            site = webapp.Sites[0];
-            returnval = site.OpenWeb(SiteID).Title;
+            using (SPSite requestSite = site)
+            {
+                site = webapp.Sites[requestSite.ServerRelativeUrl];
+            }
+            using (site)
+            using (SPWeb web = site.OpenWeb(SiteID))
+            {
+                returnval = web.Title;
+            }
 
             return returnval;
         }
@@ -104,15 +111,22 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             site = new Microsoft.SharePoint.SPSite(reqURL);
             service = site.WebApplication.WebService;
             webapp = service.WebApplications[site.WebApplication.Name];
-            site = webapp.Sites[0];
+            using (SPSite requestSite = site)
+            {
+                site = webapp.Sites[requestSite.ServerRelativeUrl];
+            }
 
+            using (site)
             if (i == -1)
             {
                 returnval = site.RootWeb.Lists[new Guid(ListID)].Title;
             }
             else
             {
-                returnval = site.OpenWeb(ListID.Substring(0, i)).Lists[new Guid(ListID.Substring(i).Replace(@"\", ""))].Title;
+                using (SPWeb web = site.OpenWeb(ListID.Substring(0, i)))
+                {
+                    returnval = web.Lists[new Guid(ListID.Substring(i).Replace(@"\", ""))].Title;
+                }
             }
 
             return returnval;
@@ -166,8 +180,8 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             {
                 //_WebPart.singleLat and _WebPart.singleLong and _WebPart.singleTitle and _WebPart.singleImageURL are
                 //empty strings, must be not a single point at hand so its list option.;
-                _WebPart.the_site = this._ddlonet.SelectedWebId;
-                _WebPart.the_list = this._ddlonet.SelectedListId;
+                this._ddlonet.SelectedWebId = _WebPart.the_site;
+                this._ddlonet.SelectedListId = _WebPart.the_list;
                 this._txtlat.Text = _WebPart.fieldLat;
                 this._txtlong.Text = _WebPart.fieldLong;
                 this._txttitle.Text = _WebPart.fieldTitle;

@@ -211,12 +211,12 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
         protected void getMapCentre()
         {
             if (this.isListUsed() == true)
+            using (SPWeb w = SPControl.GetContextSite(this.Context).OpenWeb(this.the_site))
             {
 
                 SPList l;
                 SPListItemCollection i;
                 SPQuery q;
-                SPWeb w = SPControl.GetContextSite(this.Context).OpenWeb(this.the_site);
                 l = w.Lists[this.the_list];
                 q = new SPQuery();
                 string q1 = "<Where><Eq><FieldRef Name=\"ID\" /><Value Type=\"Counter\">" + System.Security.SecurityElement.Escape(this.MapCentre) + "</Value></Eq></Where>";
@@ -224,8 +224,11 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
                 i = l.GetItems(q);
 
-                this.strMapCentre_lat = i[0][this.fieldLat].ToString();
-                this.strMapCentre_long = i[0][this.fieldLong].ToString();
+                if (i.Count > 0)
+                {
+                    this.strMapCentre_lat = Convert.ToString(i[0][this.fieldLat]);
+                    this.strMapCentre_long = Convert.ToString(i[0][this.fieldLong]);
+                }
             }
             else
             {
@@ -248,7 +251,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
 
 
-            sb.Append("<script type=\"text/javascript\" language=\"javascript\" src=\"http://maps.google.com/maps?file=api&amp;v=2&amp;key=" + this.APIKey + "\"></script>" + Environment.NewLine + Environment.NewLine);
+            sb.Append("<script type=\"text/javascript\" language=\"javascript\" src=\"http://maps.google.com/maps?file=api&amp;v=2&amp;key=" + System.Web.HttpUtility.UrlEncode(this.APIKey) + "\"></script>" + Environment.NewLine + Environment.NewLine);
 
 
             sb.Append("<script language=\"javascript\" type=\"text/javascript\">" + Environment.NewLine + Environment.NewLine);
@@ -333,15 +336,15 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             sb.Append("var map = new GMap2(document.getElementById(\"map\"));" + Environment.NewLine);
             sb.Append("map.addControl(new GLargeMapControl());" + Environment.NewLine);
             sb.Append("map.addControl(new GMapTypeControl());" + Environment.NewLine);
-            sb.Append("map.setMapType(" + this.MapType + ");" + Environment.NewLine);
-            sb.Append("map.setCenter(new GLatLng(" + jsNumber(this.strMapCentre_lat) + "," + jsNumber(this.strMapCentre_long) + ")," + this.Zoom + ");" + Environment.NewLine);
+            sb.Append("map.setMapType(" + jsToken(this.MapType) + ");" + Environment.NewLine);
+            sb.Append("map.setCenter(new GLatLng(" + jsNumber(this.strMapCentre_lat) + "," + jsNumber(this.strMapCentre_long) + ")," + jsToken(this.Zoom) + ");" + Environment.NewLine);
             sb.Append("var gdir=new GDirections(map, document.getElementById(\"directions\"));" + Environment.NewLine + Environment.NewLine);
 
             sMarkers = "";
 
             if (this.isListUsed() == true)
+            using (SPWeb w = SPControl.GetContextSite(this.Context).OpenWeb(this.the_site))
             {
-                SPWeb w = SPControl.GetContextSite(this.Context).OpenWeb(this.the_site);
                 l = w.Lists[this.the_list];
                 q = new SPQuery();
                 q1 = "<OrderBy><FieldRef Name=\"" + System.Security.SecurityElement.Escape(this.fieldTitle) + "\" /></OrderBy>";
@@ -387,12 +390,12 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
                     }
                     if (!string.IsNullOrEmpty(this.fieldDescription))
                     {
-                        Summary_Array_Copy = "<tr><td colspan='2'>" + this.removeformatting(li[this.fieldDescription].ToString()) + "</td></tr>";
+                        Summary_Array_Copy = "<tr><td colspan='2'>" + this.removeformatting(Convert.ToString(li[this.fieldDescription])) + "</td></tr>";
                     }
                     sb.Append("var point = new GLatLng(" + jsNumber(li[this.fieldLat]) + "," + jsNumber(li[this.fieldLong]) + ");" + Environment.NewLine);
                     sb.Append("var marker = createMarker(point, \"" + SPHttpUtility.EcmaScriptStringLiteralEncode(titleHtml) + "\",\"" + SPHttpUtility.EcmaScriptStringLiteralEncode("<table width='200px'><tr><td>" + doimage + "</td><td><strong>" + titleHtml + "</td></tr>" + Summary_Array_Copy + "</table>") + "\");" + Environment.NewLine);
                     sb.Append("map.addOverlay(marker);" + Environment.NewLine + Environment.NewLine);
-                    if (Operators.CompareString(li["ows_ID"].ToString(), this.MapCentre, false) == 0)
+                    if (Operators.CompareString(li.ID.ToString(), this.MapCentre, false) == 0)
                     {
                         sMarkers = "setTimeout('myclick(" + Conversions.ToString(count) + ")','1000');";
                     }
@@ -422,7 +425,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             //end of static datapoints
 
             sb.Append("document.getElementById(\"side_bar\").innerHTML = side_bar_html;" + Environment.NewLine);
-            sb.Append("setTimeout('map.setCenter(new GLatLng(" + jsNumber(this.strMapCentre_lat) + "," + jsNumber(this.strMapCentre_long) + ")," + this.Zoom + ")','750');" + Environment.NewLine);
+            sb.Append("setTimeout('map.setCenter(new GLatLng(" + jsNumber(this.strMapCentre_lat) + "," + jsNumber(this.strMapCentre_long) + ")," + jsToken(this.Zoom) + ")','750');" + Environment.NewLine);
 			sb.Append("setTimeout('map.checkResize()','500');" + Environment.NewLine);
             sb.Append(sMarkers + Environment.NewLine + Environment.NewLine);
 
@@ -445,6 +448,12 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             return "0";
         }
 
+        /// <summary>A map type constant or a zoom level reaches the script only as letters, digits and underscores.</summary>
+        private static string jsToken(string value)
+        {
+            return value != null && System.Text.RegularExpressions.Regex.IsMatch(value, @"\A\w*\z") ? value : "";
+        }
+
         public string removeformatting(string htmlstring)
         {
             //Javascript Bug
@@ -463,21 +472,23 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             string q1;
             StringBuilder sb = new StringBuilder();
 
-            SPWeb w = SPControl.GetContextSite(this.Context).OpenWeb(this.the_site);
-            l = w.Lists[this.the_list];
-            q = new SPQuery();
-            q1 = "<OrderBy><FieldRef Name=\"" + System.Security.SecurityElement.Escape(this.fieldTitle) + "\" /></OrderBy>";
-            q.Query = q1;
-
-            i2 = l.GetItems(q);
-
-            sb.Append("<select id=\"ddlSites\" name=\"ddlSites\">");
-            sb.Append("<option value=\"\">Pick one</option>");
-
-            foreach (SPListItem i_loopVariable in i2)
+            using (SPWeb w = SPControl.GetContextSite(this.Context).OpenWeb(this.the_site))
             {
-                i = i_loopVariable;
-                sb.Append("<option value=\"" + SPHttpUtility.HtmlEncode(Convert.ToString(i[this.fieldTitle]) + "@" + Convert.ToString(i[this.fieldLat]) + "," + Convert.ToString(i[this.fieldLong])) + "\">" + SPHttpUtility.HtmlEncode(Convert.ToString(i[this.fieldTitle])) + "</option>");
+                l = w.Lists[this.the_list];
+                q = new SPQuery();
+                q1 = "<OrderBy><FieldRef Name=\"" + System.Security.SecurityElement.Escape(this.fieldTitle) + "\" /></OrderBy>";
+                q.Query = q1;
+
+                i2 = l.GetItems(q);
+
+                sb.Append("<select id=\"ddlSites\" name=\"ddlSites\">");
+                sb.Append("<option value=\"\">Pick one</option>");
+
+                foreach (SPListItem i_loopVariable in i2)
+                {
+                    i = i_loopVariable;
+                    sb.Append("<option value=\"" + SPHttpUtility.HtmlEncode(Convert.ToString(i[this.fieldTitle]) + "@" + Convert.ToString(i[this.fieldLat]) + "," + Convert.ToString(i[this.fieldLong])) + "\">" + SPHttpUtility.HtmlEncode(Convert.ToString(i[this.fieldTitle])) + "</option>");
+                }
             }
 
             sb.Append("</select>");
@@ -548,6 +559,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             other = new CustomPropertyToolPart();
             toolparts[0] = wptp;
             toolparts[1] = new VSeWSS.WSSMapsToolPart();
+            toolparts[2] = other;
 
             return toolparts;
 

@@ -224,15 +224,18 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
 
             If (isListUsed()) Then
 
-                Dim web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
-                ListID = web.Lists(the_list)
-                query = New SPQuery
-                Dim strwhere As String = "<Where><Eq><FieldRef Name=""ID"" /><Value Type=""Counter"">" & System.Security.SecurityElement.Escape(MapCentre) & "</Value></Eq></Where>"
-                query.Query = strwhere
-                collection = ListID.GetItems(query)
+                Using web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
+                    ListID = web.Lists(the_list)
+                    query = New SPQuery
+                    Dim strwhere As String = "<Where><Eq><FieldRef Name=""ID"" /><Value Type=""Counter"">" & System.Security.SecurityElement.Escape(MapCentre) & "</Value></Eq></Where>"
+                    query.Query = strwhere
+                    collection = ListID.GetItems(query)
 
-                Me.strMapCentre_lat = collection(0)(fieldLat).ToString
-                Me.strMapCentre_long = collection(0)(fieldLong).ToString
+                    If collection.Count > 0 Then
+                        Me.strMapCentre_lat = CStr(collection(0)(fieldLat))
+                        Me.strMapCentre_long = CStr(collection(0)(fieldLong))
+                    End If
+                End Using
             Else
                 Me.strMapCentre_lat = singleLat
                 Me.strMapCentre_long = singleLong
@@ -241,7 +244,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
         '   Code to create the Google Maps JS
         Private Sub MapScript()
             Dim strResult As StringBuilder = New StringBuilder
-            strResult.Append("<script type=""text/javascript"" language=""javascript"" src=""http://maps.google.com/maps?file=api&amp;v=2&amp;key=" & APIKey & """>" & "</script>" & Environment.NewLine & Environment.NewLine)
+            strResult.Append("<script type=""text/javascript"" language=""javascript"" src=""http://maps.google.com/maps?file=api&amp;v=2&amp;key=" & System.Web.HttpUtility.UrlEncode(APIKey) & """>" & "</script>" & Environment.NewLine & Environment.NewLine)
             strResult.Append("<script language=""javascript"" type=""text/javascript"">" & Environment.NewLine & Environment.NewLine)
             strResult.Append("//<![CDATA[" & Environment.NewLine & Environment.NewLine)
 
@@ -329,10 +332,10 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             strResult.Append("var map = new GMap2(document.getElementById(""map""));" & Environment.NewLine)
             strResult.Append("map.addControl(new GLargeMapControl());" & Environment.NewLine)
             strResult.Append("map.addControl(new GMapTypeControl());" & Environment.NewLine)
-            strResult.Append("map.setMapType(" & MapType & ");" & Environment.NewLine)
+            strResult.Append("map.setMapType(" & JsToken(MapType) & ");" & Environment.NewLine)
 
 
-            strResult.Append("map.setCenter(new GLatLng(" & JsNumber(strMapCentre_lat) & "," & JsNumber(strMapCentre_long) & ")," & Zoom & ");" & Environment.NewLine)
+            strResult.Append("map.setCenter(new GLatLng(" & JsNumber(strMapCentre_lat) & "," & JsNumber(strMapCentre_long) & ")," & JsToken(Zoom) & ");" & Environment.NewLine)
 
             'ADD IN THE PLOT POINTS AND THE DIRECTIONS
             strResult.Append("var gdir=new GDirections(map, document.getElementById(""directions""));" & Environment.NewLine & Environment.NewLine)
@@ -345,44 +348,45 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
                 Dim query As SPQuery
                 Dim strorderby As String
 
-                Dim web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
-                ListID = web.Lists(the_list)
-                query = New SPQuery
+                Using web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
+                    ListID = web.Lists(the_list)
+                    query = New SPQuery
 
-                strorderby = "<OrderBy><FieldRef Name=""" & System.Security.SecurityElement.Escape(fieldTitle) & """ /></OrderBy>"
-                query.Query = strorderby
+                    strorderby = "<OrderBy><FieldRef Name=""" & System.Security.SecurityElement.Escape(fieldTitle) & """ /></OrderBy>"
+                    query.Query = strorderby
 
-                collection = ListID.GetItems(query)
+                    collection = ListID.GetItems(query)
 
-                For Each item In collection
+                    For Each item In collection
 
-                    Dim strTitle As String = HtmlText(item(fieldTitle).ToString)
+                        Dim strTitle As String = HtmlText(CStr(item(fieldTitle)))
 
-                    If String.IsNullOrEmpty(fieldImage) Then
-                        If String.IsNullOrEmpty(defaultImageURL) Then
-                            strImageAlt = ""
+                        If String.IsNullOrEmpty(fieldImage) Then
+                            If String.IsNullOrEmpty(defaultImageURL) Then
+                                strImageAlt = ""
+                            Else
+                                strImageAlt = "<img src='" & HtmlText(defaultImageURL) & "' alt='Image representing " & strTitle & "' />"
+                            End If
+                        ElseIf item(fieldImage) Is Nothing Then
+                            If String.IsNullOrEmpty(defaultImageURL) Then
+                                strImageAlt = ""
+                            Else
+                                strImageAlt = "<img src='" & HtmlText(defaultImageURL) & "' alt='Image representing " & strTitle & "' />"
+                            End If
                         Else
-                            strImageAlt = "<img src='" & HtmlText(defaultImageURL) & "' alt='Image representing " & strTitle & "' />"
+                            strImageAlt = "<img src='" & HtmlText(item(fieldImage).ToString) & "' alt='Image representing " & strTitle & "' />"
                         End If
-                    ElseIf item(fieldImage) Is Nothing Then
-                        If String.IsNullOrEmpty(defaultImageURL) Then
-                            strImageAlt = ""
-                        Else
-                            strImageAlt = "<img src='" & HtmlText(defaultImageURL) & "' alt='Image representing " & strTitle & "' />"
+                        strResult.Append("var point = new GLatLng(" & JsNumber(CStr(item(fieldLat))) & "," & JsNumber(CStr(item(fieldLong))) & ");" & Environment.NewLine)
+
+                        strResult.Append("var marker = createMarker(point, """ & JsString(strTitle) & """,""" & JsString("<table width='200px'><tr><td>" & strImageAlt & "</td><td><strong>" & strTitle & "</td></tr></table>") & """);" & Environment.NewLine)
+                        strResult.Append("map.addOverlay(marker);" & Environment.NewLine & Environment.NewLine)
+
+                        If item.ID.ToString = MapCentre Then
+                            strtimeout = "setTimeout('myclick(" & Count & ")','1000');"
                         End If
-                    Else
-                        strImageAlt = "<img src='" & HtmlText(item(fieldImage).ToString) & "' alt='Image representing " & strTitle & "' />"
-                    End If
-                    strResult.Append("var point = new GLatLng(" & JsNumber(item(fieldLat).ToString) & "," & JsNumber(item(fieldLong).ToString) & ");" & Environment.NewLine)
-
-                    strResult.Append("var marker = createMarker(point, """ & JsString(strTitle) & """,""" & JsString("<table width='200px'><tr><td>" & strImageAlt & "</td><td><strong>" & strTitle & "</td></tr></table>") & """);" & Environment.NewLine)
-                    strResult.Append("map.addOverlay(marker);" & Environment.NewLine & Environment.NewLine)
-
-                    If item("ows_ID").ToString = MapCentre Then
-                        strtimeout = "setTimeout('myclick(" & Count & ")','1000');"
-                    End If
-                    Count = Count + 1
-                Next
+                        Count = Count + 1
+                    Next
+                End Using
             Else
 
                 If String.IsNullOrEmpty(singleImageURL) Then
@@ -397,7 +401,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
 
             End If
             strResult.Append("document.getElementById(""side_bar"").innerHTML = side_bar_html;" & Environment.NewLine)
-            strResult.Append("setTimeout('map.setCenter(new GLatLng(" & JsNumber(strMapCentre_lat) & "," & JsNumber(strMapCentre_long) & ")," & Zoom & ")','750');" & Environment.NewLine)
+            strResult.Append("setTimeout('map.setCenter(new GLatLng(" & JsNumber(strMapCentre_lat) & "," & JsNumber(strMapCentre_long) & ")," & JsToken(Zoom) & ")','750');" & Environment.NewLine)
             strResult.Append("setTimeout('map.checkResize()','500');" & Environment.NewLine)
 
             strResult.Append(strtimeout & Environment.NewLine & Environment.NewLine)
@@ -417,21 +421,22 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             Dim strorderby As String
             Dim strddlResult As New StringBuilder
 
-            Dim web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
-            ListID = web.Lists(the_list)
-            query = New SPQuery
+            Using web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
+                ListID = web.Lists(the_list)
+                query = New SPQuery
 
-            strorderby = "<OrderBy><FieldRef Name=""" & System.Security.SecurityElement.Escape(fieldTitle) & """ /></OrderBy>"
-            query.Query = strorderby
+                strorderby = "<OrderBy><FieldRef Name=""" & System.Security.SecurityElement.Escape(fieldTitle) & """ /></OrderBy>"
+                query.Query = strorderby
 
-            collection = ListID.GetItems(query)
-            strddlResult.Append("<select id=""ddlSites"" name=""ddlSites"">")
-            strddlResult.Append("<option value="""">Pick one</option>")
-            For Each item In collection
+                collection = ListID.GetItems(query)
+                strddlResult.Append("<select id=""ddlSites"" name=""ddlSites"">")
+                strddlResult.Append("<option value="""">Pick one</option>")
+                For Each item In collection
 
-                strddlResult.Append("<option value=""" & HtmlText(item(fieldTitle).ToString) & "@" & HtmlText(item(fieldLat).ToString) & "," & HtmlText(item(fieldLong).ToString) & """>" & HtmlText(item(fieldTitle).ToString) & "</option>")
+                    strddlResult.Append("<option value=""" & HtmlText(CStr(item(fieldTitle))) & "@" & HtmlText(CStr(item(fieldLat))) & "," & HtmlText(CStr(item(fieldLong))) & """>" & HtmlText(CStr(item(fieldTitle))) & "</option>")
 
-            Next
+                Next
+            End Using
             strddlResult.Append("</select>")
             Return strddlResult.ToString
         End Function
@@ -473,6 +478,12 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             Return sb.ToString
         End Function
 
+        ' A map type constant or a zoom level reaches the script only as letters, digits and underscores.
+        Private Shared Function JsToken(ByVal value As String) As String
+            If value IsNot Nothing AndAlso System.Text.RegularExpressions.Regex.IsMatch(value, "\A\w*\z") Then Return value
+            Return ""
+        End Function
+
         Private Shared Function JsNumber(ByVal value As String) As String
             Dim number As Double
             If Double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, number) Then
@@ -510,6 +521,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             customtoolpart = New CustomPropertyToolPart()
             toolparts(0) = wptp
             toolparts(1) = New MapsToolPart()
+            toolparts(2) = customtoolpart
 
             Return toolparts
         End Function
