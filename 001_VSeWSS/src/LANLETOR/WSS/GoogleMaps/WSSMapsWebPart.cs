@@ -9,8 +9,6 @@ using Microsoft.SharePoint.Security;
 using Microsoft.SharePoint.WebControls;
 using Microsoft.SharePoint.Utilities;
 using System.Collections.Generic;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 
 namespace VSeWSS.LANLETOR.WSS.GoogleMaps
@@ -244,7 +242,6 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             StringBuilder sb = new StringBuilder();
             String sMarkers;
             SPList l;
-            SPListItem li;
             SPListItemCollection i2;
             SPQuery q;
             string q1;
@@ -352,12 +349,11 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
                 i2 = l.GetItems(q);
 
-                String Summary_Array_Copy = "";
+                String descriptionRow = "";
                 int count = 0;
 
-                foreach (SPListItem li_loopVariable in i2)
+                foreach (SPListItem li in i2)
                 {
-                    li = li_loopVariable;
                     string titleHtml = SPHttpUtility.HtmlEncode(Convert.ToString(li[this.fieldTitle]));
                     if (string.IsNullOrEmpty(this.fieldImage))
                     {
@@ -390,17 +386,17 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
                     }
                     if (!string.IsNullOrEmpty(this.fieldDescription))
                     {
-                        Summary_Array_Copy = "<tr><td colspan='2'>" + this.removeformatting(Convert.ToString(li[this.fieldDescription])) + "</td></tr>";
+                        descriptionRow = "<tr><td colspan='2'>" + this.removeformatting(Convert.ToString(li[this.fieldDescription])) + "</td></tr>";
                     }
                     sb.Append("var point = new GLatLng(" + jsNumber(li[this.fieldLat]) + "," + jsNumber(li[this.fieldLong]) + ");" + Environment.NewLine);
-                    sb.Append("var marker = createMarker(point, \"" + SPHttpUtility.EcmaScriptStringLiteralEncode(titleHtml) + "\",\"" + SPHttpUtility.EcmaScriptStringLiteralEncode("<table width='200px'><tr><td>" + doimage + "</td><td><strong>" + titleHtml + "</td></tr>" + Summary_Array_Copy + "</table>") + "\");" + Environment.NewLine);
+                    sb.Append("var marker = createMarker(point, \"" + SPHttpUtility.EcmaScriptStringLiteralEncode(titleHtml) + "\",\"" + SPHttpUtility.EcmaScriptStringLiteralEncode("<table width='200px'><tr><td>" + doimage + "</td><td><strong>" + titleHtml + "</td></tr>" + descriptionRow + "</table>") + "\");" + Environment.NewLine);
                     sb.Append("map.addOverlay(marker);" + Environment.NewLine + Environment.NewLine);
-                    if (Operators.CompareString(li.ID.ToString(), this.MapCentre, false) == 0)
+                    if (li.ID.ToString() == this.MapCentre)
                     {
-                        sMarkers = "setTimeout('myclick(" + Conversions.ToString(count) + ")','1000');";
+                        sMarkers = "setTimeout('myclick(" + count + ")','1000');";
                     }
 
-                    count = checked((count + 1));
+                    count++;
                     //This is the end of the markerdatapoint loop
                 }
             }
@@ -466,7 +462,6 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
         public string createDDL()
         {
             SPList l;
-            SPListItem i;
             SPListItemCollection i2;
             SPQuery q;
             string q1;
@@ -484,9 +479,8 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
                 sb.Append("<select id=\"ddlSites\" name=\"ddlSites\">");
                 sb.Append("<option value=\"\">Pick one</option>");
 
-                foreach (SPListItem i_loopVariable in i2)
+                foreach (SPListItem i in i2)
                 {
-                    i = i_loopVariable;
                     sb.Append("<option value=\"" + SPHttpUtility.HtmlEncode(Convert.ToString(i[this.fieldTitle]) + "@" + Convert.ToString(i[this.fieldLat]) + "," + Convert.ToString(i[this.fieldLong])) + "\">" + SPHttpUtility.HtmlEncode(Convert.ToString(i[this.fieldTitle])) + "</option>");
                 }
             }
@@ -528,17 +522,17 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
             writer.WriteBeginTag("div");
             writer.WriteAttribute("ID", "map");
-            writer.Write('>');
+            writer.Write(System.Web.UI.HtmlTextWriter.TagRightChar);
             writer.WriteEndTag("div");
 
             writer.WriteBeginTag("div");
             writer.WriteAttribute("ID", "side_bar");
-            writer.Write('>');
+            writer.Write(System.Web.UI.HtmlTextWriter.TagRightChar);
             writer.WriteEndTag("div");
 
             writer.WriteBeginTag("div");
             writer.WriteAttribute("ID", "directions");
-            writer.Write('>');
+            writer.Write(System.Web.UI.HtmlTextWriter.TagRightChar);
             writer.WriteEndTag("div");
 
             writer.Write(this.MapScript());
@@ -556,7 +550,6 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             CustomPropertyToolPart other = new CustomPropertyToolPart();
             ToolPart[] toolparts = new ToolPart[3];
             WebPartToolPart wptp = new WebPartToolPart();
-            other = new CustomPropertyToolPart();
             toolparts[0] = wptp;
             toolparts[1] = new VSeWSS.WSSMapsToolPart();
             toolparts[2] = other;
