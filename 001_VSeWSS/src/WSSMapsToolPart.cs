@@ -4,8 +4,6 @@ using System.Runtime.CompilerServices;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using Microsoft.SharePoint.WebPartPages;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 namespace VSeWSS
 {
     /// <summary>
@@ -45,9 +43,8 @@ namespace VSeWSS
                 // The TextChanged handler moves with the box. It is detached from the old box
                 // before the new one is stored, so a replaced box no longer refreshes the
                 // dropdowns. It is attached to the new box, so each box raises the handler at most
-                // once per change. Only the list name box is wired this way, even though the
-                // handler name refers to the site path box.
-                EventHandler eventHandler = new EventHandler(this.txtListLocation_Changed);
+                // once per change. Only the list name box is wired this way.
+                EventHandler eventHandler = new EventHandler(this.txtList_Changed);
                 if (this._txtList != null)
                 {
                     this._txtList.TextChanged -= eventHandler;
@@ -405,7 +402,7 @@ namespace VSeWSS
         /// and the centre dropdown from the named list. It uses whatever text is in the site path
         /// box at that moment, so the path should be entered before the list name.
         /// </summary>
-        protected void txtListLocation_Changed(object sender, EventArgs e)
+        protected void txtList_Changed(object sender, EventArgs e)
         {
             this.fieldList(this.ddlTitle);
             this.fieldList(this.ddlLong);
@@ -436,7 +433,7 @@ namespace VSeWSS
             this.txtListLocation.AutoPostBack = true;
             this.txtListLocation.Text = selectedWebPart.the_site;
             this.Controls.Add(this.txtListLocation);
-            // A change here posts back and raises txtListLocation_Changed through the handler
+            // A change here posts back and raises txtList_Changed through the handler
             // attached in the property setter.
             this.txtList.AutoPostBack = true;
             this.txtList.Text = selectedWebPart.the_list;
@@ -506,107 +503,107 @@ namespace VSeWSS
             // Zoom runs from 17, the closest view, down to 1, the whole world. Only the value
             // reaches the widget; the text is just a label. With nothing saved, the first item is
             // selected, so the default zoom is 17.
-            ListItem _with = new ListItem();
-            _with.Text = "17 - Street Level";
-            _with.Value = "17";
-            this.ddlZoom.Items.Add(_with);
+            ListItem dropDownItem = new ListItem();
+            dropDownItem.Text = "17 - Street Level";
+            dropDownItem.Value = "17";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "16";
-            _with.Value = "16";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "16";
+            dropDownItem.Value = "16";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "15";
-            _with.Value = "15";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "15";
+            dropDownItem.Value = "15";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "14 - Town Level";
-            _with.Value = "14";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "14 - Town Level";
+            dropDownItem.Value = "14";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "13";
-            _with.Value = "13";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "13";
+            dropDownItem.Value = "13";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "12";
-            _with.Value = "12";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "12";
+            dropDownItem.Value = "12";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "11 - City Level";
-            _with.Value = "11";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "11 - City Level";
+            dropDownItem.Value = "11";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "10";
-            _with.Value = "10";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "10";
+            dropDownItem.Value = "10";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "9";
-            _with.Value = "9";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "9";
+            dropDownItem.Value = "9";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "8 - Region Level";
-            _with.Value = "8";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "8 - Region Level";
+            dropDownItem.Value = "8";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "7";
-            _with.Value = "7";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "7";
+            dropDownItem.Value = "7";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "6";
-            _with.Value = "6";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "6";
+            dropDownItem.Value = "6";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "5 - Country Level";
-            _with.Value = "5";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "5 - Country Level";
+            dropDownItem.Value = "5";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "4";
-            _with.Value = "4";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "4";
+            dropDownItem.Value = "4";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "3";
-            _with.Value = "3";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "3";
+            dropDownItem.Value = "3";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "2";
-            _with.Value = "2";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "2";
+            dropDownItem.Value = "2";
+            this.ddlZoom.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "World Level";
-            _with.Value = "1";
-            this.ddlZoom.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "World Level";
+            dropDownItem.Value = "1";
+            this.ddlZoom.Items.Add(dropDownItem);
 
             // The values are Google Maps API map type constant names, passed through as text. With
             // nothing saved, G_NORMAL_MAP comes first and is selected.
-            _with = new ListItem();
-            _with.Text = "Normal Map";
-            _with.Value = "G_NORMAL_MAP";
-            this.ddlMapType.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "Normal Map";
+            dropDownItem.Value = "G_NORMAL_MAP";
+            this.ddlMapType.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text = "Hybrid Map";
-            _with.Value = "G_HYBRID_MAP";
-            this.ddlMapType.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text = "Hybrid Map";
+            dropDownItem.Value = "G_HYBRID_MAP";
+            this.ddlMapType.Items.Add(dropDownItem);
 
-            _with = new ListItem();
-            _with.Text =     "Satellite Map";
-            _with.Value = "G_SATELLITE_MAP";
-            this.ddlMapType.Items.Add(_with);
+            dropDownItem = new ListItem();
+            dropDownItem.Text =     "Satellite Map";
+            dropDownItem.Value = "G_SATELLITE_MAP";
+            this.ddlMapType.Items.Add(dropDownItem);
 
             // Runs after the three items exist, so a saved value such as "G_HYBRID_MAP" can be
             // found.
@@ -646,10 +643,10 @@ namespace VSeWSS
                     foreach (Microsoft.SharePoint.SPField field in list.Fields)
                     {
 
-                        ListItem _with1 = new ListItem();
-                        _with1.Text = field.Title;
-                        _with1.Value = field.Title;
-                        outgoingList.Items.Add(_with1);
+                        ListItem siteListItem = new ListItem();
+                        siteListItem.Text = field.Title;
+                        siteListItem.Value = field.Title;
+                        outgoingList.Items.Add(siteListItem);
 
                     }
                 }
@@ -681,10 +678,10 @@ namespace VSeWSS
                     foreach (Microsoft.SharePoint.SPListItem item in list.Items)
                     {
 
-                        ListItem _with2 = new ListItem();
-                        _with2.Text = item.Title;
-                        _with2.Value = Conversions.ToString(item.ID);
-                        outgoingList.Items.Add(_with2);
+                        ListItem siteListItem = new ListItem();
+                        siteListItem.Text = item.Title;
+                        siteListItem.Value = item.ID.ToString();
+                        outgoingList.Items.Add(siteListItem);
 
 
                     }
