@@ -19,7 +19,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
         private Label _lblText;
         private Microsoft.SharePoint.WebControls.InputFormTextBox _txtFirstName;
         private Microsoft.SharePoint.WebControls.InputFormTextBox _txtLastName;
-        private Microsoft.SharePoint.WebControls.ListSelector _ddlonet;
+        private Microsoft.SharePoint.WebControls.ListSelector _ddlAreaList;
         private InputFormTextBox _txtAPIKey;
         private CheckBox _chklist;
         private HtmlGenericControl _divList;
@@ -54,9 +54,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
         public string convertAreaList()
         {
-            string str_return;
-            str_return = this._ddlonet.SelectedWebId + "," + this._ddlonet.SelectedListId + ",0";
-            return str_return;
+            return this._ddlAreaList.SelectedWebId + "," + this._ddlAreaList.SelectedListId + ",0";
 
         }
 
@@ -134,8 +132,8 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
         public override void ApplyChanges()
         {
             WSSMapsWebPart _WebPart = (WSSMapsWebPart)ParentToolPane.SelectedWebPart;
-            _WebPart.the_site = this._ddlonet.SelectedWebId;
-            _WebPart.the_list = this._ddlonet.SelectedListId;
+            _WebPart.the_site = this._ddlAreaList.SelectedWebId;
+            _WebPart.the_list = this._ddlAreaList.SelectedListId;
             _WebPart.fieldLat = this._txtlat.Text;
             _WebPart.fieldLong = this._txtlong.Text;
             _WebPart.fieldTitle = this._txttitle.Text;
@@ -180,15 +178,15 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
             {
                 //_WebPart.singleLat and _WebPart.singleLong and _WebPart.singleTitle and _WebPart.singleImageURL are
                 //empty strings, must be not a single point at hand so its list option.;
-                this._ddlonet.SelectedWebId = _WebPart.the_site;
-                this._ddlonet.SelectedListId = _WebPart.the_list;
+                this._ddlAreaList.SelectedWebId = _WebPart.the_site;
+                this._ddlAreaList.SelectedListId = _WebPart.the_list;
                 this._txtlat.Text = _WebPart.fieldLat;
                 this._txtlong.Text = _WebPart.fieldLong;
                 this._txttitle.Text = _WebPart.fieldTitle;
                 this._txtimageURL.Text = _WebPart.fieldImage;
                 this._chklist.Checked = true;
-                this._ddlonet.SelectedWebId = _WebPart.the_site;
-                this._ddlonet.SelectedListId = _WebPart.the_list;
+                this._ddlAreaList.SelectedWebId = _WebPart.the_site;
+                this._ddlAreaList.SelectedListId = _WebPart.the_list;
                 this._txtAPIKey.Text = _WebPart.APIKey;
                 this.makeInvisible(_WebPart.the_list != "");
                 this._txtMapCentre.Text = _WebPart.MapCentre;
@@ -200,8 +198,8 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
                 this._txttitle.Text = _WebPart.singleTitle;
                 this._txtimageURL.Text = _WebPart.singleImageURL;
                 this._chklist.Checked = false;
-                this._ddlonet.SelectedWebId = "";
-                this._ddlonet.SelectedListId = "";
+                this._ddlAreaList.SelectedWebId = "";
+                this._ddlAreaList.SelectedListId = "";
                 this._txtAPIKey.Text = _WebPart.APIKey;
                 this.makeInvisible(false);
                 this._txtManualMapCentre.Text = _WebPart.MapCentre;
@@ -247,7 +245,6 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
             hc = new HtmlTableCell();
             hc.ColSpan = 2;
-            _ddlonet = new Microsoft.SharePoint.WebControls.ListSelector();
             _chklist = new CheckBox();
             _chklist.CssClass = "ms-long ms-input";
             _chklist.ID = "ChkList";
@@ -272,9 +269,9 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
             hc = new HtmlTableCell();
             hc.Style.Add("width", "75%");
-            _ddlonet = new Microsoft.SharePoint.WebControls.ListSelector();
-            _ddlonet.ClientIDMode = System.Web.UI.ClientIDMode.AutoID;
-            hc.Controls.Add(_ddlonet);
+            _ddlAreaList = new Microsoft.SharePoint.WebControls.ListSelector();
+            _ddlAreaList.ClientIDMode = System.Web.UI.ClientIDMode.AutoID;
+            hc.Controls.Add(_ddlAreaList);
             hr.Cells.Add(hc);
 
             // Add table row to the Control collection.
@@ -418,10 +415,10 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
             hc = new HtmlTableCell();
             _ddlTypeOfView = new Microsoft.SharePoint.WebControls.WebAttributeDropdown();
-            string[] items1 = { "G_HYBRID_MAP",
+            string[] mapTypes = { "G_HYBRID_MAP",
                               "G_NORMAL_MAP",
                               "G_SATELLITE_MAP"};
-            _ddlTypeOfView.Items = items1;
+            _ddlTypeOfView.Items = mapTypes;
             _ddlTypeOfView.ClientIDMode = System.Web.UI.ClientIDMode.AutoID;
             _ddlTypeOfView.CssClassDropdown = "ms-input";
             hc.Controls.Add(_ddlTypeOfView);
@@ -436,7 +433,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
 
             hc = new HtmlTableCell();
             _ddlZoom = new Microsoft.SharePoint.WebControls.WebAttributeDropdown();
-            string[] items3 = { "1",
+            string[] zoomLevels = { "1",
                               "2",
                               "3",
                               "4",
@@ -451,7 +448,7 @@ namespace VSeWSS.LANLETOR.WSS.GoogleMaps
                               "13",
                               "14",
                               "15"};
-            _ddlZoom.Items = items3;
+            _ddlZoom.Items = zoomLevels;
             _ddlZoom.ClientIDMode = System.Web.UI.ClientIDMode.AutoID;
             _ddlZoom.CssClassDropdown = "ms-input";
             hc.Controls.Add(_ddlZoom);
