@@ -217,7 +217,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
         End Sub
 
         Protected Sub getMapCentre()
-            Dim ListID As SPList
+            Dim list As SPList
             Dim collection As SPListItemCollection
             Dim query As SPQuery
 
@@ -225,11 +225,11 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             If (isListUsed()) Then
 
                 Using web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
-                    ListID = web.Lists(the_list)
+                    list = web.Lists(the_list)
                     query = New SPQuery
                     Dim strwhere As String = "<Where><Eq><FieldRef Name=""ID"" /><Value Type=""Counter"">" & System.Security.SecurityElement.Escape(MapCentre) & "</Value></Eq></Where>"
                     query.Query = strwhere
-                    collection = ListID.GetItems(query)
+                    collection = list.GetItems(query)
 
                     If collection.Count > 0 Then
                         Me.strMapCentre_lat = CStr(collection(0)(fieldLat))
@@ -307,9 +307,9 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             If (isListUsed()) Then
 
                 strResult.Append("var ddlSites = document.getElementById(""ddlSites"").value;" & Environment.NewLine)
-                strResult.Append("if (ddlSites==""" & """" & ") {" & Environment.NewLine)
+                strResult.Append("if (ddlSites=="""") {" & Environment.NewLine)
                 strResult.Append("gdir.load('from: ' + saddr + ' to: ' + daddr);" & Environment.NewLine)
-                strResult.Append("}else if (daddr==""" & """" & "){ " & Environment.NewLine)
+                strResult.Append("}else if (daddr==""""){ " & Environment.NewLine)
                 strResult.Append("gdir.load('from: ' + saddr + ' to: ' + ddlSites);" & Environment.NewLine)
                 strResult.Append("}else { " & Environment.NewLine)
                 strResult.Append("gdir.load('from: ' + ddlSites + ' to: ' + daddr);" & Environment.NewLine)
@@ -342,20 +342,20 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
 
             If isListUsed() Then
 
-                Dim ListID As SPList
+                Dim list As SPList
                 Dim item As SPListItem
                 Dim collection As SPListItemCollection
                 Dim query As SPQuery
                 Dim strorderby As String
 
                 Using web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
-                    ListID = web.Lists(the_list)
+                    list = web.Lists(the_list)
                     query = New SPQuery
 
                     strorderby = "<OrderBy><FieldRef Name=""" & System.Security.SecurityElement.Escape(fieldTitle) & """ /></OrderBy>"
                     query.Query = strorderby
 
-                    collection = ListID.GetItems(query)
+                    collection = list.GetItems(query)
 
                     For Each item In collection
 
@@ -414,7 +414,7 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
         End Sub
 
         Public Function createDDL() As String
-            Dim ListID As SPList
+            Dim list As SPList
             Dim item As SPListItem
             Dim collection As SPListItemCollection
             Dim query As SPQuery
@@ -422,13 +422,13 @@ Namespace LANLETOR.Sharepoint.GoogleMaps
             Dim strddlResult As New StringBuilder
 
             Using web As SPWeb = SPControl.GetContextSite(Me.Context).OpenWeb(the_site)
-                ListID = web.Lists(the_list)
+                list = web.Lists(the_list)
                 query = New SPQuery
 
                 strorderby = "<OrderBy><FieldRef Name=""" & System.Security.SecurityElement.Escape(fieldTitle) & """ /></OrderBy>"
                 query.Query = strorderby
 
-                collection = ListID.GetItems(query)
+                collection = list.GetItems(query)
                 strddlResult.Append("<select id=""ddlSites"" name=""ddlSites"">")
                 strddlResult.Append("<option value="""">Pick one</option>")
                 For Each item In collection
