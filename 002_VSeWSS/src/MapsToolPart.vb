@@ -56,29 +56,29 @@ Public Class MapsToolPart
 
         ' DirectCast throws if the selected web part is not a MapsWebPart, so this tool part only
         ' works on that web part.
-        Dim ToolPane As MapsWebPart = DirectCast(ParentToolPane.SelectedWebPart, MapsWebPart)
+        Dim selectedWebPart As MapsWebPart = DirectCast(ParentToolPane.SelectedWebPart, MapsWebPart)
 
-        ToolPane.the_site = txtListLocation.Text
-        ToolPane.the_list = txtList.Text
-        ToolPane.fieldTitle = ddlTitle.SelectedValue
-        ToolPane.fieldLong = ddlLong.SelectedValue
-        ToolPane.fieldLat = ddlLat.SelectedValue
-        ToolPane.defaultImageURL = txtImage.Text
-        ToolPane.fieldImage = ddlPicture.SelectedValue
+        selectedWebPart.the_site = txtListLocation.Text
+        selectedWebPart.the_list = txtList.Text
+        selectedWebPart.fieldTitle = ddlTitle.SelectedValue
+        selectedWebPart.fieldLong = ddlLong.SelectedValue
+        selectedWebPart.fieldLat = ddlLat.SelectedValue
+        selectedWebPart.defaultImageURL = txtImage.Text
+        selectedWebPart.fieldImage = ddlPicture.SelectedValue
 
-        ToolPane.singleTitle = txtTitle.Text
-        ToolPane.singleLong = txtLong.Text
-        ToolPane.singleLat = txtLat.Text
-        ToolPane.singleImageURL = txtSingleImage.Text
+        selectedWebPart.singleTitle = txtTitle.Text
+        selectedWebPart.singleLong = txtLong.Text
+        selectedWebPart.singleLat = txtLat.Text
+        selectedWebPart.singleImageURL = txtSingleImage.Text
 
-        ToolPane.APIKey = txtKey.Text
+        selectedWebPart.APIKey = txtKey.Text
         ' SelectedValue is an empty string when a dropdown has no items, for example when no list
         ' was chosen.
-        ToolPane.MapCentre = ddlValues.SelectedValue
+        selectedWebPart.MapCentre = ddlValues.SelectedValue
         ' The zoom is passed on as text, for example "14", from the values set in
         ' CreateChildControls.
-        ToolPane.Zoom = ddlZoom.SelectedValue
-        ToolPane.MapType = ddlMapType.SelectedValue
+        selectedWebPart.Zoom = ddlZoom.SelectedValue
+        selectedWebPart.MapType = ddlMapType.SelectedValue
     End Sub
 
     Public Overrides Sub SyncChanges()
@@ -467,11 +467,10 @@ Public Class MapsToolPart
 
 
     ''' <summary>
-    ''' Despite its name, this handles only txtList.TextChanged. Because txtList has AutoPostBack, a
-    ''' change posts back and the dropdowns are loaded from the site and list names now in the two
-    ''' boxes.
+    ''' This handles txtList.TextChanged. Because txtList has AutoPostBack, a change posts back and
+    ''' the dropdowns are loaded from the site and list names now in the two boxes.
     ''' </summary>
-    Protected Sub txtListLocation_Changed(ByVal sender As Object, ByVal e As EventArgs) Handles txtList.TextChanged
+    Protected Sub txtList_Changed(ByVal sender As Object, ByVal e As EventArgs) Handles txtList.TextChanged
         fieldList(ddlTitle)
         fieldList(ddlLong)
         fieldList(ddlLat)
@@ -481,7 +480,7 @@ Public Class MapsToolPart
 
     Protected Overrides Sub CreateChildControls()
 
-        Dim ToolPane As MapsWebPart = DirectCast(ParentToolPane.SelectedWebPart, MapsWebPart)
+        Dim selectedWebPart As MapsWebPart = DirectCast(ParentToolPane.SelectedWebPart, MapsWebPart)
 
         l.Text = "Register for a Google Maps API Key in a New Window"
         l.NavigateUrl = "http://code.google.com/apis/maps/signup.html"
@@ -495,15 +494,15 @@ Public Class MapsToolPart
         Me.Controls.Add(btnBrowse)
         ' AutoPostBack on both boxes posts the page when their text changes.
         txtListLocation.AutoPostBack = True
-        txtListLocation.Text = ToolPane.the_site
+        txtListLocation.Text = selectedWebPart.the_site
         Me.Controls.Add(txtListLocation)
         txtList.AutoPostBack = True
-        txtList.Text = ToolPane.the_list
+        txtList.Text = selectedWebPart.the_list
         Me.Controls.Add(txtList)
 
         ' The field and centre dropdowns are filled only when a list name is stored. They must be
         ' filled before the stored selections below are looked up.
-        If Not String.IsNullOrEmpty(ToolPane.the_list) Then
+        If Not String.IsNullOrEmpty(selectedWebPart.the_list) Then
             fieldList(ddlTitle)
             fieldList(ddlLong)
             fieldList(ddlLat)
@@ -511,22 +510,22 @@ Public Class MapsToolPart
             valueList(ddlValues)
         End If
 
-        If Not String.IsNullOrEmpty(ToolPane.fieldTitle) Then
+        If Not String.IsNullOrEmpty(selectedWebPart.fieldTitle) Then
             ' FindByValue returns Nothing when the stored field name is not among the items, and
             ' IndexOf then gives -1, which leaves nothing selected. The dropdown must already be
             ' filled by the block above.
-            ddlTitle.SelectedIndex = ddlTitle.Items.IndexOf(ddlTitle.Items.FindByValue(ToolPane.fieldTitle))
+            ddlTitle.SelectedIndex = ddlTitle.Items.IndexOf(ddlTitle.Items.FindByValue(selectedWebPart.fieldTitle))
         End If
 
-        If Not String.IsNullOrEmpty(ToolPane.fieldLat) Then
-            ddlLat.SelectedIndex = ddlLat.Items.IndexOf(ddlLat.Items.FindByValue(ToolPane.fieldLat))
+        If Not String.IsNullOrEmpty(selectedWebPart.fieldLat) Then
+            ddlLat.SelectedIndex = ddlLat.Items.IndexOf(ddlLat.Items.FindByValue(selectedWebPart.fieldLat))
         End If
-        If Not String.IsNullOrEmpty(ToolPane.fieldLong) Then
-            ddlLong.SelectedIndex = ddlLong.Items.IndexOf(ddlLong.Items.FindByValue(ToolPane.fieldLong))
+        If Not String.IsNullOrEmpty(selectedWebPart.fieldLong) Then
+            ddlLong.SelectedIndex = ddlLong.Items.IndexOf(ddlLong.Items.FindByValue(selectedWebPart.fieldLong))
         End If
 
-        If Not String.IsNullOrEmpty(ToolPane.fieldImage) Then
-            ddlPicture.SelectedIndex = ddlPicture.Items.IndexOf(ddlPicture.Items.FindByValue(ToolPane.fieldImage))
+        If Not String.IsNullOrEmpty(selectedWebPart.fieldImage) Then
+            ddlPicture.SelectedIndex = ddlPicture.Items.IndexOf(ddlPicture.Items.FindByValue(selectedWebPart.fieldImage))
         End If
 
         Me.Controls.Add(ddlTitle)
@@ -535,7 +534,7 @@ Public Class MapsToolPart
         Me.Controls.Add(ddlPicture)
 
         txtImage.Width = System.Web.UI.WebControls.Unit.Pixel(80)
-        txtImage.Text = ToolPane.defaultImageURL
+        txtImage.Text = selectedWebPart.defaultImageURL
 
         Me.Controls.Add(txtImage)
         cmsImage.AssetUrlTextBoxVisible = False
@@ -545,26 +544,26 @@ Public Class MapsToolPart
         cmsImage.PickerButtonText = "Find"
         Me.Controls.Add(cmsImage)
 
-        If Not String.IsNullOrEmpty(ToolPane.MapCentre) Then
+        If Not String.IsNullOrEmpty(selectedWebPart.MapCentre) Then
             ' A stored MapCentre that is no longer an item ID in ddlValues leaves nothing selected.
-            ddlValues.SelectedIndex = ddlValues.Items.IndexOf(ddlValues.Items.FindByValue(ToolPane.MapCentre))
+            ddlValues.SelectedIndex = ddlValues.Items.IndexOf(ddlValues.Items.FindByValue(selectedWebPart.MapCentre))
         End If
         Me.Controls.Add(ddlValues)
 
-        txtKey.Text = ToolPane.APIKey
+        txtKey.Text = selectedWebPart.APIKey
         Me.Controls.Add(txtKey)
 
-        txtLat.Text = ToolPane.singleLat
+        txtLat.Text = selectedWebPart.singleLat
         Me.Controls.Add(txtLat)
 
-        txtLong.Text = ToolPane.singleLong
+        txtLong.Text = selectedWebPart.singleLong
         Me.Controls.Add(txtLong)
 
-        txtTitle.Text = ToolPane.singleTitle
+        txtTitle.Text = selectedWebPart.singleTitle
         Me.Controls.Add(txtTitle)
 
         txtSingleImage.Width = System.Web.UI.WebControls.Unit.Pixel(80)
-        txtSingleImage.Text = ToolPane.singleImageURL
+        txtSingleImage.Text = selectedWebPart.singleImageURL
 
         Me.Controls.Add(txtSingleImage)
         cmsSingleImage.AssetUrlTextBoxVisible = False
@@ -666,12 +665,12 @@ Public Class MapsToolPart
         ' The map type and zoom items are added above, so the stored values can be selected here.
         ' A stored value outside those lists makes FindByValue return Nothing and the assignment
         ' throw.
-        If Not String.IsNullOrEmpty(ToolPane.MapType) Then
-            ddlMapType.Items.FindByValue(ToolPane.MapType).Selected = True
+        If Not String.IsNullOrEmpty(selectedWebPart.MapType) Then
+            ddlMapType.Items.FindByValue(selectedWebPart.MapType).Selected = True
         End If
 
-        If Not String.IsNullOrEmpty(ToolPane.Zoom) Then
-            ddlZoom.Items.FindByValue(ToolPane.Zoom).Selected = True
+        If Not String.IsNullOrEmpty(selectedWebPart.Zoom) Then
+            ddlZoom.Items.FindByValue(selectedWebPart.Zoom).Selected = True
         End If
 
         Me.Controls.Add(ddlMapType)
@@ -688,22 +687,22 @@ Public Class MapsToolPart
     Function fieldList(ByVal outgoingList As DropDownList) As System.Web.UI.WebControls.DropDownList
 
         outgoingList.Items.Clear()
-        Dim listQuery As SPList
+        Dim list As SPList
         ' OpenWeb takes the site text relative to the current site collection. Lists(name) looks
         ' the list up by its title, so an unknown site or list name fails here and is caught below.
         Try
             Using web As SPWeb = SPControl.GetContextSite(Context).OpenWeb(txtListLocation.Text)
-                listQuery = web.Lists(txtList.Text)
+                list = web.Lists(txtList.Text)
 
-                Dim flvs As SPField
-                For Each flvs In listQuery.Fields
+                Dim field As SPField
+                For Each field In list.Fields
 
                     Dim siteListItem As ListItem
                     siteListItem = New ListItem()
-                    siteListItem.Text = flvs.Title
+                    siteListItem.Text = field.Title
                     ' The value is the field's display title, not its internal name, so fieldTitle,
                     ' fieldLong, fieldLat and fieldImage on the web part hold display titles.
-                    siteListItem.Value = flvs.Title
+                    siteListItem.Value = field.Title
                     outgoingList.Items.Add(siteListItem)
                 Next
             End Using
@@ -724,17 +723,17 @@ Public Class MapsToolPart
         outgoingList.Items.Clear()
         Try
             Using web As SPWeb = SPControl.GetContextSite(Context).OpenWeb(txtListLocation.Text)
-                Dim listQuery As SPList = web.Lists(txtList.Text)
+                Dim list As SPList = web.Lists(txtList.Text)
 
-                Dim LVs As SPListItem
+                Dim item As SPListItem
                 ' This enumerates every item in the list, so the centre dropdown grows with the list.
-                For Each LVs In listQuery.Items
+                For Each item In list.Items
 
                     Dim siteListItem As ListItem = New ListItem()
-                    siteListItem.Text = LVs.Title
+                    siteListItem.Text = item.Title
                     ' The centre is stored as the item ID in text form, for example "12", while the
                     ' dropdown shows the item's title.
-                    siteListItem.Value = CStr(LVs.ID)
+                    siteListItem.Value = CStr(item.ID)
                     outgoingList.Items.Add(siteListItem)
 
                 Next
