@@ -7,7 +7,7 @@ using Xunit;
 
 namespace VSeWSS.Tests
 {
-    /// <summary>The jobs of the C# web part, each as a person runs it through the host.</summary>
+    /// <summary>What the C# web part does, each as a person uses it through the host.</summary>
     public class WSSMapsWebPartTests
     {
         private static readonly Regex Marker = new Regex("createMarker\\(point, \"([^\"]*)\"");

@@ -4,7 +4,7 @@ Imports SharePointHost
 Imports Xunit
 
 ''' <summary>
-''' The jobs of the VB web part and its tool part, each as a person runs it through the host.
+''' What the VB web part and its tool part do, each as a person uses them through the host.
 ''' </summary>
 Public Class MapsWebPartTests
     Private Shared ReadOnly Marker As New Regex("createMarker\(point, ""([^""]*)""")
